@@ -800,6 +800,8 @@ Partial Public Class Form1
                     'finding the block size with the compromise that the largest image should be over
                 End If
             Loop
+            'The file still followed when the drive ends is kept as far as it was confirmed.
+            If tmpFR.file_size > 0 Then FoundFile(tmpFR)
 
             bwThread.ReportProgress(100)
             closeDrive()
@@ -809,4 +811,161 @@ Partial Public Class Form1
             MsgBox(My.Resources.msgExitUnexceptedly, vbCritical + vbOKOnly, My.Resources.appTitle)
         End Try
     End Function
+
+    Public Sub New()
+        InitializeComponent()
+        tmpFR = New clsFileRecovery
+        tmpNewFR = New clsFileRecovery
+        kvpReoveryFileList = New Dictionary(Of String, clsFileRecovery)
+        diskLock = New Object
+        resumeInfo = New resumeStack
+    End Sub
+
+    'Lists one row per drive.
+    Private Sub Form1_Load(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Load
+        Dim names(1023) As Byte
+        Dim n As Integer = GetLogicalDriveStrings(names.Length, names)
+        For Each root As String In System.Text.Encoding.ASCII.GetString(names, 0, Math.Min(n, names.Length)).Split(New Char() {ChrW(0)}, StringSplitOptions.RemoveEmptyEntries)
+            ListView1.Items.Add(root.TrimEnd("\"c))
+        Next
+    End Sub
+
+    'Starts a scan of the selected drive; while it runs, pauses it; when paused, resumes it.
+    Private Sub btnNext_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnNext.Click
+        If bwThread.IsBusy Then
+            bwThread.CancelAsync()
+            Exit Sub
+        End If
+        If ListView1.SelectedItems.Count = 0 Then Exit Sub
+        If ScanStatus <> 1 OrElse ListView1.SelectedItems(0).Text <> currentDrive Then
+            currentDrive = ListView1.SelectedItems(0).Text
+            currentPos = 0
+            BytesPerBlock = 0
+            resumeInfo = New resumeStack
+            kvpReoveryFileList.Clear()
+            lstFiles.Items.Clear()
+            bFreeOnly = cbDelOnly.Checked
+        End If
+        ScanStatus = 1
+        btnNext.Text = My.Resources.btnPause
+        recStatusDescr.Text = My.Resources.msgScanning
+        bwThread.RunWorkerAsync()
+    End Sub
+
+    Private Sub bwThread_DoWork(ByVal sender As Object, ByVal e As System.ComponentModel.DoWorkEventArgs) Handles bwThread.DoWork
+        scan(currentDrive)
+    End Sub
+
+    Private Sub bwThread_ProgressChanged(ByVal sender As Object, ByVal e As System.ComponentModel.ProgressChangedEventArgs) Handles bwThread.ProgressChanged
+        deepScanner_reportProgress(e.ProgressPercentage)
+    End Sub
+
+    Private Sub deepScanner_reportProgress(ByVal percent As Integer) Handles deepScanner.reportProgress, quickScanner.reportProgress
+        ProgressRecovery.Value = percent
+        recStatusDescr.Text = String.Format(My.Resources.msgProgress, percent)
+    End Sub
+
+    'Shows the found files once the scan has ended or paused.
+    Private Sub bwThread_RunWorkerCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles bwThread.RunWorkerCompleted
+        Select Case ScanStatus
+            Case 3
+                btnNext.Text = My.Resources.btnScan
+                recStatusDescr.Text = String.Format(My.Resources.msgScanDone, kvpReoveryFileList.Count)
+            Case 4
+                btnNext.Text = My.Resources.btnScan
+                recStatusDescr.Text = My.Resources.msgScanFailed
+            Case Else
+                btnNext.Text = My.Resources.btnResume
+                recStatusDescr.Text = String.Format(My.Resources.msgScanPaused, kvpReoveryFileList.Count)
+        End Select
+        lstFiles.Items.Clear()
+        For Each fr As clsFileRecovery In kvpReoveryFileList.Values
+            lstFiles.Items.Add(New ListViewItem(New String() {fr.filename, fr.file_type, fr.file_size.ToString()}))
+        Next
+    End Sub
+
+    'Keeps a copy of a carved file in the found list, under its filename.
+    Private Sub FoundFile(ByVal fr As clsFileRecovery)
+        If fr.filename = "" Then fr.filename = "f" & fr.pos_offset & "." & fr.extension
+        kvpReoveryFileList(fr.filename) = clsFileRecovery.cpFR(fr)
+    End Sub
+
+    'The greatest common divisor of the first n positions.
+    Private Function AnalysisPosition(ByVal positions() As Int64, ByVal n As Int64) As Int64
+        For i As Integer = 0 To CInt(n) - 1
+            Dim b As Int64 = positions(i)
+            While b <> 0
+                Dim r As Int64 = AnalysisPosition Mod b
+                AnalysisPosition = b
+                b = r
+            End While
+        Next
+    End Function
+
+    'Sets PysicalDrive (its BytesPerSector) and LogicalDrive (its size, the volume's length); a drive in use leaves them.
+    Public Sub getGeometry(ByVal rDrive As String)
+        Dim geometry(23) As Byte, length(7) As Byte, nReturned As Integer
+        getHandleDrive(rDrive)
+        If hDevice.IsInvalid Then Exit Sub
+        DeviceIoControl(hDevice, IOCTL_DISK_GET_DRIVE_GEOMETRY, IntPtr.Zero, 0, geometry, geometry.Length, nReturned, IntPtr.Zero)
+        DeviceIoControl(hDevice, IOCTL_DISK_GET_LENGTH_INFO, IntPtr.Zero, 0, length, length.Length, nReturned, IntPtr.Zero)
+        PysicalDrive = New With {.BytesPerSector = BitConverter.ToInt32(geometry, 20)}
+        LogicalDrive = New With {.size = BitConverter.ToInt64(length, 0)}
+        closeDrive()
+    End Sub
+
+    Public Sub getHandleDrive(ByVal rDrive As String)
+        hDevice = openVolume(rDrive)
+    End Sub
+
+    Public Sub closeDrive()
+        closeVolume(hDevice)
+    End Sub
+
+    'Footers and the other exact byte strings the scan searches for; the matchers in the order scan uses them.
+    Private Function initPatternMatchers() As PatternMatch()
+        gifFooter = {&H0, &H3B}
+        padding_iso_end = {&HFF, &HFF, &HFF, &HFF, &H0, &H0, &H1, &HB9}
+        sequence_end_iso_end = {&H0, &H0, &H1, &HB7, &H0, &H0, &H1, &HB9}
+        rar_footer = {&HC4, &H3D, &H7B, &H0, &H40, &H7, &H0}
+        pdfFooter = System.Text.Encoding.ASCII.GetBytes("%%EOF")
+        zip_footer = {&H50, &H4B, &H5, &H6}
+        asf_file_prop_id = {&HA1, &HDC, &HAB, &H8C, &H47, &HA9, &HCF, &H11, &H8E, &HE4, &H0, &HC0, &HC, &H20, &H53, &H65}
+        Return New PatternMatch() {New PatternMatch(System.Text.Encoding.ASCII.GetBytes("IEND").Concat(New Byte() {&HAE, &H42, &H60, &H82}).ToArray()),
+            New PatternMatch(System.Text.Encoding.ASCII.GetBytes("IEND")), New PatternMatch(gifFooter), New PatternMatch(padding_iso_end),
+            New PatternMatch(sequence_end_iso_end), New PatternMatch(rar_footer), New PatternMatch(pdfFooter), New PatternMatch(zip_footer)}
+    End Function
+
+    'The signatures the deep scan tries at each block, in this order; index 1 stays JPG (scan reads its size cap).
+    Private Function initSignatureImp() As ISignature()
+        Return New ISignature() {
+            New clsSignature("BMP", "bmp", "BM", Sub(b, i, fr)
+                                                     'bfSize; the reserved words are zero and the DIB header has a known size
+                                                     fr.calculated_file_size = clsCommon.le(b, 2, 5, i)
+                                                     If clsCommon.le(b, 6, 9, i) <> 0 OrElse Array.IndexOf(New Long() {12, 40, 52, 56, 108, 124}, clsCommon.le(b, 14, 17, i)) < 0 Then fr.file_type = ""
+                                                 End Sub),
+            New jpgSignature(),
+            New clsSignature("PNG", "png", ChrW(&H89) & "PNG" & vbCrLf & ChrW(&H1A) & vbLf),
+            New clsSignature("GIF", "gif", "GIF8")}
+    End Function
+
+    'True when the bytes fr covers decode as an image.
+    Private Function ValidateImg(ByVal fr As clsFileRecovery) As Boolean
+        Dim data(CInt(fr.calculated_file_size) - 1) As Byte
+        mem2disk.readVirtualDisk_valid(fr.pos_offset, data, data.Length, BytesPerSector)
+        Try
+            System.Drawing.Image.FromStream(New MemoryStream(data)).Dispose()
+            Return True
+        Catch
+            Return False
+        End Try
+    End Function
+
+    Private Function cal_ole_file_size(ByVal fr As clsFileRecovery) As Int64
+        Throw New NotImplementedException()
+    End Function
+
+    Private Sub ole_get_file_extenstion(ByVal fr As clsFileRecovery)
+        Throw New NotImplementedException()
+    End Sub
 End Class
