@@ -27,6 +27,7 @@ Module Drive
         For Each f In files
             f.Value.CopyTo(image, f.Key)
         Next
+        File.Delete(Path.Combine(folder, "E.img")) 'a new file: earlier scans may still hold the old one open
         File.WriteAllBytes(Path.Combine(folder, "E.img"), image)
         Return Path.Combine(folder, "E.img")
     End Function
@@ -48,7 +49,8 @@ Module Drive
 
     'Opens the window, selects drive E: and clicks Scan (again, to resume); a cancel after pauseAfter ms pauses the scan.
     'Returns when the scan has ended or paused, and the window lists the found files.
-    Sub runScan(ByVal form As Form1, Optional ByVal pauseAfter As Integer = -1)
+    'A message box the scan shows is closed, and its text kept in messages.
+    Sub runScan(ByVal form As Form1, Optional ByVal pauseAfter As Integer = -1, Optional ByVal messages As List(Of String) = Nothing)
         If Not form.Visible Then form.Show()
         form.ListView1.Items.Cast(Of ListViewItem)().First(Function(i) i.Text = "E:").Selected = True
         form.btnNext.PerformClick()
@@ -56,6 +58,11 @@ Module Drive
         Do While form.bwThread.IsBusy OrElse form.btnNext.Text = Global.xPhoto.My.Resources.btnPause
             Application.DoEvents()
             If pauseAfter >= 0 AndAlso started.ElapsedMilliseconds > pauseAfter AndAlso form.bwThread.IsBusy AndAlso Not form.bwThread.CancellationPending Then form.btnNext.PerformClick()
+            For Each box As Form In Application.OpenForms.Cast(Of Form)().Where(Function(f) f IsNot form).ToList()
+                Dim text = box.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+                If messages IsNot Nothing Then messages.Add(CStr(text?.GetValue(box)))
+                box.Invoke(New Action(AddressOf box.Close))
+            Next
             Threading.Thread.Sleep(1)
         Loop
     End Sub

@@ -22,3 +22,49 @@ Public Class ScanTests
         End Using
     End Sub
 End Class
+
+Public Class PauseTests
+    'Pausing a scan again and again and resuming it each time ends with the same list as one scan without a pause.
+    <Fact>
+    Public Sub PausedAndResumedScanFindsTheSame()
+        Dim files As New Dictionary(Of Integer, Byte()) From {
+            {4096, picture(ImageFormat.Jpeg, 900, 700)}, {20 * 1048576, picture(ImageFormat.Png, 300, 200)},
+            {40 * 1048576 - 1024, picture(ImageFormat.Jpeg, 200, 100)}, {60 * 1048576, picture(ImageFormat.Gif, 50, 50)}}
+        writeDrive(64 * 1048576, files)
+        Dim whole As String()
+        Using form As New Form1()
+            runScan(form)
+            whole = listed(form)
+        End Using
+        Assert.Equal(files.Count, whole.Length)
+        Using form As New Form1()
+            Dim pauses = 0
+            Do
+                runScan(form, pauseAfter:=30)
+                If form.btnNext.Text = Global.xPhoto.My.Resources.btnScan Then Exit Do
+                pauses += 1
+            Loop
+            Assert.True(pauses >= 2)
+            Assert.Equal(whole, listed(form))
+        End Using
+    End Sub
+
+    'A drive that another program holds is reported as in use, and the scan ends without a list.
+    <Fact>
+    Public Sub DriveInUseIsReported()
+        Dim image = writeDrive(1048576, New Dictionary(Of Integer, Byte()) From {{0, picture(ImageFormat.Png, 20, 20)}})
+        Dim holder = Process.Start(New ProcessStartInfo("flock", "-x """ & image & """ sleep 30") With {.UseShellExecute = False})
+        Threading.Thread.Sleep(300)
+        Dim messages As New List(Of String)
+        Try
+            Using form As New Form1()
+                runScan(form, messages:=messages)
+                Assert.Equal({String.Format(Global.xPhoto.My.Resources.msgDriveOccupied, "E:")}, messages)
+                Assert.Equal(0, form.lstFiles.Items.Count)
+                Assert.Equal(Global.xPhoto.My.Resources.msgScanFailed, form.recStatusDescr.Text)
+            End Using
+        Finally
+            holder.Kill()
+        End Try
+    End Sub
+End Class
