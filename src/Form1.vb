@@ -884,6 +884,33 @@ Partial Public Class Form1
         Next
     End Sub
 
+    'Checks or unchecks every found file.
+    Private Sub cbSelAll_CheckedChanged(ByVal sender As Object, ByVal e As EventArgs) Handles cbSelAll.CheckedChanged
+        For Each item As ListViewItem In lstFiles.Items
+            item.Checked = cbSelAll.Checked
+        Next
+    End Sub
+
+    'Asks for a folder and has bwRecover write the checked files there.
+    Private Sub btnRecover_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnRecover.Click
+        If bwRecover.IsBusy OrElse targetFolderDialog.ShowDialog() <> DialogResult.OK Then Exit Sub
+        bwRecover.RunWorkerAsync(New Object() {targetFolderDialog.SelectedPath, lstFiles.CheckedItems.Cast(Of ListViewItem)().Select(Function(i) kvpReoveryFileList(i.Text)).ToList()})
+    End Sub
+
+    'Writes each file under its filename, its bytes read from the drive at pos_offset.
+    Private Sub bwRecover_DoWork(ByVal sender As Object, ByVal e As System.ComponentModel.DoWorkEventArgs) Handles bwRecover.DoWork
+        For Each fr As clsFileRecovery In e.Argument(1)
+            Dim data(CInt(fr.file_size) - 1) As Byte
+            mem2disk.readVirtualDisk_valid(fr.pos_offset, data, data.Length, BytesPerSector)
+            File.WriteAllBytes(Path.Combine(e.Argument(0), fr.filename), data)
+        Next
+        e.Result = e.Argument(1).Count
+    End Sub
+
+    Private Sub bwRecover_RunWorkerCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles bwRecover.RunWorkerCompleted
+        recStatusDescr.Text = String.Format(My.Resources.msgRecovered, e.Result)
+    End Sub
+
     'Keeps a copy of a carved file in the found list, under its filename.
     Private Sub FoundFile(ByVal fr As clsFileRecovery)
         If fr.filename = "" Then fr.filename = "f" & fr.pos_offset & "." & fr.extension

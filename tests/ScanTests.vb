@@ -68,3 +68,45 @@ Public Class PauseTests
         End Try
     End Sub
 End Class
+
+Public Class RecoverTests
+    'Select all, uncheck one, Recover into an empty folder: the checked files are written equal to the originals, the other is not.
+    <Fact>
+    Public Sub RecoversTheCheckedFiles()
+        Dim files As New Dictionary(Of String, Byte()) From {
+            {"a.jpg", picture(ImageFormat.Jpeg, 120, 90)}, {"b.bmp", picture(ImageFormat.Bmp, 50, 40)},
+            {"c.png", picture(ImageFormat.Png, 70, 70)}, {"d.gif", picture(ImageFormat.Gif, 40, 30)}}
+        makeDrive(files, "a.jpg b.bmp --deleted c.png d.gif")
+        Dim target = Path.Combine(folder, "recovered")
+        Directory.CreateDirectory(target)
+        Using form As New Form1()
+            runScan(form)
+            form.cbSelAll.Checked = True
+            Dim unchecked = form.lstFiles.Items(1)
+            unchecked.Checked = False
+            form.targetFolderDialog.SelectedPath = target
+            Dim answer = Threading.Tasks.Task.Run(
+                Sub()
+                    Dim dialog As Form = Nothing
+                    Do Until dialog IsNot Nothing
+                        dialog = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f IsNot form)
+                    Loop
+                    dialog.Invoke(New Action(Sub() dialog.DialogResult = DialogResult.OK))
+                End Sub)
+            form.btnRecover.PerformClick()
+            Do While form.bwRecover.IsBusy OrElse Not answer.IsCompleted
+                Application.DoEvents()
+            Loop
+            Application.DoEvents()
+            Dim written = Directory.GetFiles(target).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(n) n).ToArray()
+            Assert.Equal(form.lstFiles.CheckedItems.Cast(Of ListViewItem)().Select(Function(i) i.Text).OrderBy(Function(n) n).ToArray(), written)
+            Assert.Equal(3, written.Length)
+            Assert.DoesNotContain(unchecked.Text, written)
+            For Each name In written
+                Dim data = File.ReadAllBytes(Path.Combine(target, name))
+                Assert.Contains(files.Values, Function(original) original.SequenceEqual(data))
+            Next
+            Assert.Equal(String.Format(Global.xPhoto.My.Resources.msgRecovered, 3), form.recStatusDescr.Text)
+        End Using
+    End Sub
+End Class
