@@ -25,7 +25,7 @@ if [ $fs = fat ]; then
   for f in "${kept[@]}" "${deleted[@]}"; do mcopy -i "$image" "$f" ::/; done
   for f in "${deleted[@]}"; do mdel -i "$image" "::/$(basename "$f")"; done
 else
-  mkntfs -F -Q "$image" >/dev/null
+  mkntfs -F -Q "$image" >/dev/null 2>&1
   mnt=$(mktemp -d)
   ntfs-3g "$image" "$mnt"
   for f in "${kept[@]}" "${deleted[@]}"; do cp "$f" "$mnt/"; done

@@ -6,14 +6,14 @@ Module Drive
     Public ReadOnly folder As String = Path.Combine(Path.GetTempPath(), "xphoto-tests-" & Process.GetCurrentProcess().Id)
 
     'Makes drive E: from files named by make-drive.sh's arguments (written under folder first) and returns its image's path.
-    Function makeDrive(ByVal files As Dictionary(Of String, Byte()), ByVal args As String) As String
+    Function makeDrive(ByVal files As Dictionary(Of String, Byte()), ByVal args As String, Optional ByVal options As String = "") As String
         Directory.CreateDirectory(folder)
         Environment.SetEnvironmentVariable("KERNEL32_DRIVES", folder)
         For Each f In files
             File.WriteAllBytes(Path.Combine(folder, f.Key), f.Value)
         Next
         Dim script As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../stubs/make-drive.sh"))
-        Dim p = Process.Start(New ProcessStartInfo("bash", """" & script & """ E.img " & args) With {.WorkingDirectory = folder, .UseShellExecute = False})
+        Dim p = Process.Start(New ProcessStartInfo("bash", """" & script & """ " & options & " E.img " & args) With {.WorkingDirectory = folder, .UseShellExecute = False})
         p.WaitForExit()
         Assert.Equal(0, p.ExitCode)
         Return Path.Combine(folder, "E.img")

@@ -87,11 +87,14 @@ Public Class RecoverTests
             form.targetFolderDialog.SelectedPath = target
             Dim answer = Threading.Tasks.Task.Run(
                 Sub()
-                    Dim dialog As Form = Nothing
-                    Do Until dialog IsNot Nothing
-                        dialog = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f IsNot form)
+                    'answers OK until the folder dialog has shown and closed
+                    Dim seen = False
+                    Do
+                        Dim dialog = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f IsNot form)
+                        If dialog Is Nothing AndAlso seen Then Exit Do
+                        If dialog IsNot Nothing AndAlso dialog.Visible Then seen = True : dialog.Invoke(New Action(Sub() dialog.DialogResult = DialogResult.OK))
+                        Threading.Thread.Sleep(50)
                     Loop
-                    dialog.Invoke(New Action(Sub() dialog.DialogResult = DialogResult.OK))
                 End Sub)
             form.btnRecover.PerformClick()
             Do While form.bwRecover.IsBusy OrElse Not answer.IsCompleted
