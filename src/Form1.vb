@@ -528,7 +528,7 @@ Partial Public Class Form1
                                 ElseIf clsCommon.memcmp(mem2disk.buffer, "TAG", nOffset_mp3 + currentPos - mem2disk.disk_start_pos) = True Then
                                     ' An ID3v1 tag starting with "TAG" is 128 bytes long and ends
                                     ' the file.
-                                    tmpFR.file_size += 128
+                                    tmpFR.file_size = tmpFR.calculated_file_size + 128
                                     tmpFR.filename = "f" & tmpFR.pos_offset & "." & tmpFR.extension
                                     FoundFile(tmpFR)
                                     tmpFR.reset()
@@ -539,6 +539,7 @@ Partial Public Class Form1
                                     ' after the last whole frame.
                                     tmpFR.filename = "f" & tmpFR.pos_offset & "." & tmpFR.extension
                                     If tmpFR.file_size > 0 Then
+                                        tmpFR.file_size = tmpFR.calculated_file_size
                                         FoundFile(tmpFR)
                                     End If
                                     tmpFR.reset()
@@ -973,7 +974,31 @@ Partial Public Class Form1
                                                  End Sub),
             New jpgSignature(),
             New clsSignature("PNG", "png", ChrW(&H89) & "PNG" & vbCrLf & ChrW(&H1A) & vbLf),
-            New clsSignature("GIF", "gif", "GIF8")}
+            New clsSignature("GIF", "gif", "GIF8"),
+            New clsSignature("MPG", "mpg", ChrW(0) & ChrW(0) & ChrW(1) & ChrW(&HBA)),
+            New clsSignature("RAR", "rar", "Rar!" & ChrW(&H1A) & ChrW(7)),
+            New clsSignature("7ZIP", "7z", "7z" & ChrW(&HBC) & ChrW(&HAF) & ChrW(&H27) & ChrW(&H1C), Sub(b, i, fr) fr.calculated_file_size = 32 + clsCommon.le(b, 12, 19, i) + clsCommon.le(b, 20, 27, i)),
+            New clsSignature("SQLITE", "sqlite", "SQLite format 3" & ChrW(0), Sub(b, i, fr)
+                                                                                  'page size (1 stands for 65536) times page count
+                                                                                  Dim pageSize As Int64 = clsCommon.evaluateBytes(b, 16, 17, i)
+                                                                                  fr.calculated_file_size = If(pageSize = 1, 65536, pageSize) * clsCommon.evaluateBytes(b, 28, 31, i)
+                                                                              End Sub),
+            New clsSignature("OUTLOOK", "pst", "!BDN", Sub(b, i, fr)
+                                                           'the file's end (ibFileEof): ANSI files (version 14, 15) and Unicode files (23 and up) keep it apart
+                                                           fr.calculated_file_size = If(clsCommon.le(b, 10, 11, i) >= 23, clsCommon.le(b, 184, 191, i), clsCommon.le(b, 168, 171, i))
+                                                       End Sub),
+            New clsSignature("PDF", "pdf", "%PDF"),
+            New mp3Signature(),
+            New clsSignature("RIFF", "", "RIFF", Sub(b, i, fr)
+                                                     fr.calculated_file_size = clsCommon.le(b, 4, 7, i) + 8
+                                                     fr.extension = If(clsCommon.memcmp(b, "AVI ", i + 8), "avi", If(clsCommon.memcmp(b, "WAVE", i + 8), "wav", ""))
+                                                     If fr.extension = "" Then fr.file_type = ""
+                                                 End Sub),
+            New clsSignature("OLE", "", ChrW(&HD0) & ChrW(&HCF) & ChrW(&H11) & ChrW(&HE0) & ChrW(&HA1) & ChrW(&HB1) & ChrW(&H1A) & ChrW(&HE1), Sub(b, i, fr) fr.bytes_per_ole_sector = 1 << CInt(clsCommon.le(b, 30, 31, i))),
+            New clsSignature("ASF", "asf", ChrW(&H30) & ChrW(&H26) & ChrW(&HB2) & ChrW(&H75) & ChrW(&H8E) & ChrW(&H66) & ChrW(&HCF) & ChrW(&H11) & ChrW(&HA6) & ChrW(&HD9) & ChrW(0) & ChrW(&HAA) & ChrW(0) & ChrW(&H62) & ChrW(&HCE) & ChrW(&H6C), Sub(b, i, fr) fr.asf_header_size = clsCommon.le(b, 16, 23, i)),
+            New zipSignature(),
+            New clsSignature("AMR", "amr", "#!AMR" & vbLf, Sub(b, i, fr) fr.calculated_file_size = 6),
+            New movSignature()}
     End Function
 
     'True when the bytes fr covers decode as an image.
