@@ -1013,11 +1013,53 @@ Partial Public Class Form1
         End Try
     End Function
 
+    'The OLE file's size: its header and every sector up to the last one its FAT marks used.
     Private Function cal_ole_file_size(ByVal fr As clsFileRecovery) As Int64
-        Throw New NotImplementedException()
+        Dim fat() As Int64 = ole_fat(fr, New Byte(511) {})
+        Return (Array.FindLastIndex(fat, Function(entry) entry <> &HFFFFFFFFL) + 2) * CLng(fr.bytes_per_ole_sector)
     End Function
 
+    'Sets fr.extension from the OLE file's directory entries: doc, xls or ppt; "" when none of them is there.
     Private Sub ole_get_file_extenstion(ByVal fr As clsFileRecovery)
-        Throw New NotImplementedException()
+        Dim header(511) As Byte, sector(fr.bytes_per_ole_sector - 1) As Byte
+        Dim fat() As Int64 = ole_fat(fr, header)
+        Dim directory As Int64 = clsCommon.le(header, 48, 51, 0)
+        For n As Integer = 0 To fat.Length - 1
+            If directory >= fat.Length Then Exit For
+            mem2disk.readVirtualDisk_valid(fr.pos_offset + (directory + 1) * sector.Length, sector, sector.Length, BytesPerSector)
+            For entry As Integer = 0 To sector.Length - 128 Step 128
+                Select Case System.Text.Encoding.Unicode.GetString(sector, entry, CInt(Math.Max(0, Math.Min(64, clsCommon.le(sector, 64, 65, entry)) - 2)))
+                    Case "WordDocument" : fr.extension = "doc" : Exit Sub
+                    Case "Workbook", "Book" : fr.extension = "xls" : Exit Sub
+                    Case "PowerPoint Document" : fr.extension = "ppt" : Exit Sub
+                End Select
+            Next
+            directory = fat(directory)
+        Next
     End Sub
+
+    'The OLE file's FAT, from the FAT sectors that its header lists (the first 109) and its DIFAT sectors list (the rest).
+    Private Function ole_fat(ByVal fr As clsFileRecovery, ByVal header() As Byte) As Int64()
+        Dim size As Integer = fr.bytes_per_ole_sector
+        Dim sector(size - 1) As Byte, fatSectors As New List(Of Int64), fat As New List(Of Int64)
+        mem2disk.readVirtualDisk_valid(fr.pos_offset, header, header.Length, BytesPerSector)
+        Dim nFat As Int64 = clsCommon.le(header, 44, 47, 0), difat As Int64 = clsCommon.le(header, 68, 71, 0)
+        For i As Integer = 76 To 508 Step 4
+            fatSectors.Add(clsCommon.le(header, 0, 3, i))
+        Next
+        While fatSectors.Count < nFat AndAlso difat < &HFFFFFFFAL
+            mem2disk.readVirtualDisk_valid(fr.pos_offset + (difat + 1) * size, sector, size, BytesPerSector)
+            For i As Integer = 0 To size - 8 Step 4
+                fatSectors.Add(clsCommon.le(sector, 0, 3, i))
+            Next
+            difat = clsCommon.le(sector, 0, 3, size - 4)
+        End While
+        For Each fatSector As Int64 In fatSectors.Take(CInt(Math.Min(nFat, fatSectors.Count)))
+            mem2disk.readVirtualDisk_valid(fr.pos_offset + (fatSector + 1) * size, sector, size, BytesPerSector)
+            For i As Integer = 0 To size - 4 Step 4
+                fat.Add(clsCommon.le(sector, 0, 3, i))
+            Next
+        Next
+        Return fat.ToArray()
+    End Function
 End Class
