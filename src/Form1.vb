@@ -975,7 +975,7 @@ Partial Public Class Form1
             New jpgSignature(),
             New clsSignature("PNG", "png", ChrW(&H89) & "PNG" & vbCrLf & ChrW(&H1A) & vbLf),
             New clsSignature("GIF", "gif", "GIF8"),
-            New clsSignature("MPG", "mpg", ChrW(0) & ChrW(0) & ChrW(1) & ChrW(&HBA)),
+            New clsSignature("MPG", "mpg", ChrW(0) & ChrW(0) & ChrW(1) & ChrW(&HBA), repeated:=True),
             New clsSignature("RAR", "rar", "Rar!" & ChrW(&H1A) & ChrW(7)),
             New clsSignature("7ZIP", "7z", "7z" & ChrW(&HBC) & ChrW(&HAF) & ChrW(&H27) & ChrW(&H1C), Sub(b, i, fr) fr.calculated_file_size = 32 + clsCommon.le(b, 12, 19, i) + clsCommon.le(b, 20, 27, i)),
             New clsSignature("SQLITE", "sqlite", "SQLite format 3" & ChrW(0), Sub(b, i, fr)

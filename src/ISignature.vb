@@ -7,22 +7,25 @@ Public Interface ISignature
 End Interface
 
 'A signature known by the bytes at its start. details reads the rest of the header into newFR,
-'and refuses it by clearing file_type.
+'and refuses it by clearing file_type. With repeated, the header also stands inside files of its type
+'(a ZIP's local headers, an MPEG's packs), so it starts no new file while one of them is followed (fr).
 Public Class clsSignature
     Implements ISignature
     Private ReadOnly fileType, extension, magic As String
     Private ReadOnly details As Action(Of Byte(), Int64, clsFileRecovery)
+    Private ReadOnly repeated As Boolean
 
-    Public Sub New(ByVal fileType As String, ByVal extension As String, ByVal magic As String, Optional ByVal details As Action(Of Byte(), Int64, clsFileRecovery) = Nothing)
+    Public Sub New(ByVal fileType As String, ByVal extension As String, ByVal magic As String, Optional ByVal details As Action(Of Byte(), Int64, clsFileRecovery) = Nothing, Optional ByVal repeated As Boolean = False)
         Me.fileType = fileType
         Me.extension = extension
         Me.magic = magic
         Me.details = details
+        Me.repeated = repeated
     End Sub
 
     Public Overridable Function headerCheck(ByVal vd As virtualDisk_SingleThread, ByVal pos As Int64, ByVal nChecks As Integer, ByVal offset As Integer, ByVal fr As clsFileRecovery, ByVal newFR As clsFileRecovery) As Boolean Implements ISignature.headerCheck
         Dim index As Int64 = pos - vd.disk_start_pos + offset
-        If Not clsCommon.memcmp(vd.buffer, magic, index) Then Return False
+        If (repeated AndAlso fr.file_type = fileType) OrElse Not clsCommon.memcmp(vd.buffer, magic, index) Then Return False
         newFR.file_type = fileType
         newFR.extension = extension
         If details IsNot Nothing Then details(vd.buffer, index, newFR)
@@ -130,13 +133,8 @@ Public Class zipSignature
     Inherits clsSignature
 
     Public Sub New()
-        MyBase.New("ZIP", "", "PK" & ChrW(3) & ChrW(4))
+        MyBase.New("ZIP", "", "PK" & ChrW(3) & ChrW(4), repeated:=True)
     End Sub
-
-    'A local header inside the ZIP being followed starts no new file.
-    Public Overrides Function headerCheck(ByVal vd As virtualDisk_SingleThread, ByVal pos As Int64, ByVal nChecks As Integer, ByVal offset As Integer, ByVal fr As clsFileRecovery, ByVal newFR As clsFileRecovery) As Boolean
-        Return fr.file_type <> "ZIP" AndAlso MyBase.headerCheck(vd, pos, nChecks, offset, fr, newFR)
-    End Function
 
     'Sets fr.extension from the entry names at the ZIP's start: docx, xlsx or pptx, else zip.
     Public Shared Sub getFRDetails(ByVal buffer() As Byte, ByVal fr As clsFileRecovery, ByVal offset As Integer)

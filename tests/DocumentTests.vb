@@ -33,14 +33,6 @@ Public Class DocumentTests
         End Using
     End Sub
 
-    Private Function bytes(ByVal ParamArray parts() As Object) As Byte()
-        Dim all As New List(Of Byte)
-        For Each part In parts
-            If TypeOf part Is String Then all.AddRange(Text.Encoding.ASCII.GetBytes(CStr(part))) Else all.AddRange(CType(part, Byte()))
-        Next
-        Return all.ToArray()
-    End Function
-
     'A ZIP with [Content_Types].xml, the named entry and an entry of n random bytes.
     Private Function zip(ByVal entry As String, ByVal n As Integer) As Byte()
         Dim pad(n - 1) As Byte

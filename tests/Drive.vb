@@ -67,6 +67,15 @@ Module Drive
         Loop
     End Sub
 
+    'Strings (as ASCII) and byte arrays, one after the other.
+    Function bytes(ByVal ParamArray parts() As Object) As Byte()
+        Dim all As New List(Of Byte)
+        For Each part In parts
+            If TypeOf part Is String Then all.AddRange(Text.Encoding.ASCII.GetBytes(CStr(part))) Else all.AddRange(CType(part, Byte()))
+        Next
+        Return all.ToArray()
+    End Function
+
     'The found files as the window lists them: name, type and size.
     Function listed(ByVal form As Form1) As String()
         Return form.lstFiles.Items.Cast(Of ListViewItem)().Select(Function(i) i.Text & " " & i.SubItems(1).Text & " " & i.SubItems(2).Text).OrderBy(Function(s) s).ToArray()

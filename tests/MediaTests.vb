@@ -16,14 +16,6 @@ Public Class MediaTests
         End Using
     End Sub
 
-    Private Function bytes(ByVal ParamArray parts() As Object) As Byte()
-        Dim all As New List(Of Byte)
-        For Each part In parts
-            If TypeOf part Is String Then all.AddRange(Text.Encoding.ASCII.GetBytes(CStr(part))) Else all.AddRange(CType(part, Byte()))
-        Next
-        Return all.ToArray()
-    End Function
-
     Private Function be(ByVal value As Integer) As Byte()
         Return BitConverter.GetBytes(value).Reverse().ToArray()
     End Function
@@ -46,9 +38,10 @@ Public Class MediaTests
         Return bytes(header, New Byte(size - header.Length - 1) {})
     End Function
 
-    'A pack header, zeros, and the sequence end code followed by the program end code.
+    'Two packs (the second starts a block, and no new file), and the sequence end code followed by the program end code.
     Private Function mpg() As Byte()
-        Return bytes(New Byte() {0, 0, 1, &HBA, &H44}, New Byte(1986) {}, New Byte() {0, 0, 1, &HB7, 0, 0, 1, &HB9})
+        Dim pack() As Byte = {0, 0, 1, &HBA, &H44}
+        Return bytes(pack, New Byte(506) {}, pack, New Byte(1474) {}, New Byte() {0, 0, 1, &HB7, 0, 0, 1, &HB9})
     End Function
 
     '"#!AMR", then n 32-byte frames (12.2 kbit/s, header 3C), then bytes that are no frame header.
