@@ -23,7 +23,7 @@ Public Class clsSignature
         Me.repeated = repeated
     End Sub
 
-    Public Overridable Function headerCheck(ByVal vd As virtualDisk_SingleThread, ByVal pos As Int64, ByVal nChecks As Integer, ByVal offset As Integer, ByVal fr As clsFileRecovery, ByVal newFR As clsFileRecovery) As Boolean Implements ISignature.headerCheck
+    Public Function headerCheck(ByVal vd As virtualDisk_SingleThread, ByVal pos As Int64, ByVal nChecks As Integer, ByVal offset As Integer, ByVal fr As clsFileRecovery, ByVal newFR As clsFileRecovery) As Boolean Implements ISignature.headerCheck
         Dim index As Int64 = pos - vd.disk_start_pos + offset
         If (repeated AndAlso fr.file_type = fileType) OrElse Not clsCommon.memcmp(vd.buffer, magic, index) Then Return False
         newFR.file_type = fileType
@@ -149,19 +149,14 @@ End Class
 Public Class movSignature
     Inherits clsSignature
 
+    'An "ftyp" atom first (the magic is empty: details checks it); the brand tells mov, 3gp or mp4, and the next atom follows the first.
     Public Sub New()
-        MyBase.New("MOV", "mov", "", Nothing)
+        MyBase.New("MOV", "", "", Sub(b, i, fr)
+                                      If Not clsCommon.memcmp(b, "ftyp", i + 4) OrElse clsCommon.evaluateBytes(b, 0, 3, i) < 8 Then fr.file_type = "" : Return
+                                      fr.calculated_file_size = clsCommon.evaluateBytes(b, 0, 3, i)
+                                      fr.extension = If(clsCommon.memcmp(b, "qt  ", i + 8), "mov", If(clsCommon.memcmp(b, "3g", i + 8), "3gp", "mp4"))
+                                  End Sub)
     End Sub
-
-    'An "ftyp" atom first; the brand tells mov, 3gp or mp4, and the next atom follows the first.
-    Public Overrides Function headerCheck(ByVal vd As virtualDisk_SingleThread, ByVal pos As Int64, ByVal nChecks As Integer, ByVal offset As Integer, ByVal fr As clsFileRecovery, ByVal newFR As clsFileRecovery) As Boolean
-        Dim index As Int64 = pos - vd.disk_start_pos + offset
-        If Not clsCommon.memcmp(vd.buffer, "ftyp", index + 4) OrElse clsCommon.evaluateBytes(vd.buffer, 0, 3, index) < 8 Then Return False
-        newFR.file_type = "MOV"
-        newFR.extension = If(clsCommon.memcmp(vd.buffer, "qt  ", index + 8), "mov", If(clsCommon.memcmp(vd.buffer, "3g", index + 8), "3gp", "mp4"))
-        newFR.calculated_file_size = clsCommon.evaluateBytes(vd.buffer, 0, 3, index)
-        Return True
-    End Function
 
     'True when the piece's type field (bytes 4 to 7) reads as an atom type: letters, digits, spaces or ©.
     Public Shared Function data_check_mov(ByVal piece() As Byte) As Boolean
