@@ -254,8 +254,8 @@ Partial Public Class Form1
                         If (tmpFR.file_type = "BMP") Then
                             Dim posBMP As Int64
                             'Set expected file size according to last signature test.
-                            posBMP = CLng(tmpFR.calculated_file_size / nChecks + tmpFR.pos_offset)
-                            If posBMP > currentPos And posBMP < currentPos + nChecks Then
+                            posBMP = tmpFR.calculated_file_size + tmpFR.pos_offset
+                            If posBMP > currentPos And posBMP <= currentPos + nChecks Then
                                 tmpFR.file_size = tmpFR.calculated_file_size
                                 tmpFR.filename = "f" & tmpFR.pos_offset & "." & tmpFR.extension
                                 FoundFile(tmpFR)
@@ -808,6 +808,7 @@ Partial Public Class Form1
             closeDrive()
             ScanStatus = 3
         Catch ex As Exception
+            closeDrive()
             ScanStatus = 4
             MsgBox(My.Resources.msgExitUnexceptedly, vbCritical + vbOKOnly, My.Resources.appTitle)
         End Try

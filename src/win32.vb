@@ -15,12 +15,12 @@ Module win32
     Public Declare Function GetLogicalDriveStrings Lib "kernel32" (ByVal nBufferLength As Integer, ByVal lpBuffer() As Byte) As Integer
     Public Declare Function CloseHandle Lib "kernel32" (ByVal hObject As Microsoft.Win32.SafeHandles.SafeFileHandle) As Boolean
 
-    'Opens the volume (rDrive as "E:") for reading; the handle is closed by closeVolume, not by the runtime.
+    'Opens the volume (rDrive as "E:") for reading; the handle is closed by closeVolume, once, not by the runtime.
     Public Function openVolume(ByVal rDrive As String) As Microsoft.Win32.SafeHandles.SafeFileHandle
         Return New Microsoft.Win32.SafeHandles.SafeFileHandle(CreateFile("\\.\" & rDrive, GENERIC_READ, FILE_SHARE_READ Or FILE_SHARE_WRITE, IntPtr.Zero, OPEN_EXISTING, 0, IntPtr.Zero), False)
     End Function
 
     Public Sub closeVolume(ByVal handle As Microsoft.Win32.SafeHandles.SafeFileHandle)
-        If Not handle.IsInvalid Then CloseHandle(handle)
+        If Not handle.IsInvalid AndAlso Not handle.IsClosed Then CloseHandle(handle) : handle.SetHandleAsInvalid()
     End Sub
 End Module

@@ -8,8 +8,9 @@ Public Class ScanTests
             {"a.jpg", picture(ImageFormat.Jpeg, 300, 200)}, {"b.png", picture(ImageFormat.Png, 90, 60)},
             {"c.gif", picture(ImageFormat.Gif, 64, 64)}, {"d.bmp", picture(ImageFormat.Bmp, 100, 80)},
             {"e.jpg", picture(ImageFormat.Jpeg, 640, 480)}, {"f.png", picture(ImageFormat.Png, 200, 150)},
-            {"g.bmp", picture(ImageFormat.Bmp, 400, 300)}, {"h.gif", picture(ImageFormat.Gif, 80, 80)}}
-        Dim image = makeDrive(files, "a.jpg b.png c.gif d.bmp --deleted e.jpg f.png g.bmp h.gif")
+            {"g.bmp", picture(ImageFormat.Bmp, 400, 300)}, {"h.gif", picture(ImageFormat.Gif, 80, 80)},
+            {"i.bmp", picture(ImageFormat.Bmp, 8, 4)}}
+        Dim image = makeDrive(files, "a.jpg b.png c.gif d.bmp --deleted e.jpg f.png g.bmp h.gif i.bmp")
         Using form As New Form1()
             runScan(form)
             Dim found = form.lstFiles.Items.Cast(Of ListViewItem)().ToList()
