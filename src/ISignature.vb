@@ -107,21 +107,24 @@ Public Class mp3Signature
         MyBase.New("MP3", "mp3", "ID3", Sub(b, i, fr) fr.calculated_file_size = (CLng(b(i + 6)) << 21 Or CLng(b(i + 7)) << 14 Or CLng(b(i + 8)) << 7 Or b(i + 9)) + If((b(i + 5) And &H10) <> 0, 20, 10))
     End Sub
 
+    'kbit/s by bitrate index: MPEG 1 layers 1, 2, 3, then MPEG 2 and 2.5 layer 1, then their layers 2 and 3
+    Private Shared ReadOnly bitrates()() As Integer = {
+        New Integer() {0, 32, 64, 96, 128, 160, 192, 224, 256, 288, 320, 352, 384, 416, 448, 0},
+        New Integer() {0, 32, 48, 56, 64, 80, 96, 112, 128, 160, 192, 224, 256, 320, 384, 0},
+        New Integer() {0, 32, 40, 48, 56, 64, 80, 96, 112, 128, 160, 192, 224, 256, 320, 0},
+        New Integer() {0, 32, 48, 56, 64, 80, 96, 112, 128, 144, 160, 176, 192, 224, 256, 0},
+        New Integer() {0, 8, 16, 24, 32, 40, 48, 56, 64, 80, 96, 112, 128, 144, 160, 0}}
+    Private Shared ReadOnly sampleRates() As Integer = {44100, 48000, 32000}
+
     'Length of the MPEG audio frame whose 4-byte header is at buf(base + offset); 1 for no valid header, never 0.
     Public Shared Function framelength(ByVal buf() As Byte, ByVal offset As Int64, ByVal base As Int64) As Int64
-        Dim bitrates()() As Integer = {
-            New Integer() {0, 32, 64, 96, 128, 160, 192, 224, 256, 288, 320, 352, 384, 416, 448, 0},
-            New Integer() {0, 32, 48, 56, 64, 80, 96, 112, 128, 160, 192, 224, 256, 320, 384, 0},
-            New Integer() {0, 32, 40, 48, 56, 64, 80, 96, 112, 128, 160, 192, 224, 256, 320, 0},
-            New Integer() {0, 32, 48, 56, 64, 80, 96, 112, 128, 144, 160, 176, 192, 224, 256, 0},
-            New Integer() {0, 8, 16, 24, 32, 40, 48, 56, 64, 80, 96, 112, 128, 144, 160, 0}}
         Dim h1 As Integer = buf(base + offset + 1), h2 As Integer = buf(base + offset + 2)
         Dim version As Integer = (h1 >> 3) And 3 '3 MPEG 1, 2 MPEG 2, 0 MPEG 2.5
         Dim layer As Integer = 4 - ((h1 >> 1) And 3) '1, 2 or 3
         Dim rateIndex As Integer = (h2 >> 2) And 3
         If version = 1 OrElse layer = 4 OrElse rateIndex = 3 Then Return 1
         Dim bitrate As Integer = bitrates(If(version = 3, layer - 1, If(layer = 1, 3, 4)))(h2 >> 4) * 1000
-        Dim sampleRate As Integer = {44100, 48000, 32000}(rateIndex) >> If(version = 3, 0, If(version = 2, 1, 2))
+        Dim sampleRate As Integer = sampleRates(rateIndex) >> If(version = 3, 0, If(version = 2, 1, 2))
         Dim padding As Integer = (h2 >> 1) And 1
         If bitrate = 0 Then Return 1
         If layer = 1 Then Return (12 * bitrate \ sampleRate + padding) * 4

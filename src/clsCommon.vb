@@ -33,11 +33,13 @@ Public Class clsCommon
         Return True
     End Function
 
+    'AMR frame length by frame type, header byte included; 0 for no valid type
+    Private Shared ReadOnly amrSizes() As Integer = {13, 14, 16, 18, 20, 21, 27, 32, 6, 0, 0, 0, 0, 0, 0, 1}
+
     'True when b is no AMR frame header; else sets the frame's length, header byte included.
     Public Shared Function end_of_amr(ByVal b As Byte, ByRef frameLength As Integer) As Boolean
-        Dim sizes() As Integer = {13, 14, 16, 18, 20, 21, 27, 32, 6, 0, 0, 0, 0, 0, 0, 1}
-        If (b And &H83) <> 0 OrElse (b And 4) = 0 OrElse sizes(b >> 3) = 0 Then Return True
-        frameLength = sizes(b >> 3)
+        If (b And &H83) <> 0 OrElse (b And 4) = 0 OrElse amrSizes(b >> 3) = 0 Then Return True
+        frameLength = amrSizes(b >> 3)
         Return False
     End Function
 
