@@ -902,7 +902,7 @@ Partial Public Class Form1
     'Writes each file under its filename, its bytes read from the drive at pos_offset.
     Private Sub bwRecover_DoWork(ByVal sender As Object, ByVal e As System.ComponentModel.DoWorkEventArgs) Handles bwRecover.DoWork
         For Each fr As clsFileRecovery In e.Argument(1)
-            Dim data(CInt(fr.file_size) - 1) As Byte
+            Dim data(fr.file_size - 1) As Byte
             mem2disk.readVirtualDisk_valid(fr.pos_offset, data, data.Length, BytesPerSector)
             File.WriteAllBytes(Path.Combine(e.Argument(0), fr.filename), data)
         Next
@@ -921,7 +921,7 @@ Partial Public Class Form1
 
     'The greatest common divisor of the first n positions.
     Private Function AnalysisPosition(ByVal positions() As Int64, ByVal n As Int64) As Int64
-        For i As Integer = 0 To CInt(n) - 1
+        For i As Integer = 0 To n - 1
             Dim b As Int64 = positions(i)
             While b <> 0
                 Dim r As Int64 = AnalysisPosition Mod b
@@ -995,7 +995,7 @@ Partial Public Class Form1
                                                      fr.extension = If(clsCommon.memcmp(b, "AVI ", i + 8), "avi", If(clsCommon.memcmp(b, "WAVE", i + 8), "wav", ""))
                                                      If fr.extension = "" Then fr.file_type = ""
                                                  End Sub),
-            New clsSignature("OLE", "", ChrW(&HD0) & ChrW(&HCF) & ChrW(&H11) & ChrW(&HE0) & ChrW(&HA1) & ChrW(&HB1) & ChrW(&H1A) & ChrW(&HE1), Sub(b, i, fr) fr.bytes_per_ole_sector = 1 << CInt(clsCommon.le(b, 30, 31, i))),
+            New clsSignature("OLE", "", ChrW(&HD0) & ChrW(&HCF) & ChrW(&H11) & ChrW(&HE0) & ChrW(&HA1) & ChrW(&HB1) & ChrW(&H1A) & ChrW(&HE1), Sub(b, i, fr) fr.bytes_per_ole_sector = 1 << clsCommon.le(b, 30, 31, i)),
             New clsSignature("ASF", "asf", ChrW(&H30) & ChrW(&H26) & ChrW(&HB2) & ChrW(&H75) & ChrW(&H8E) & ChrW(&H66) & ChrW(&HCF) & ChrW(&H11) & ChrW(&HA6) & ChrW(&HD9) & ChrW(0) & ChrW(&HAA) & ChrW(0) & ChrW(&H62) & ChrW(&HCE) & ChrW(&H6C), Sub(b, i, fr) fr.asf_header_size = clsCommon.le(b, 16, 23, i)),
             New zipSignature(),
             New clsSignature("AMR", "amr", "#!AMR" & vbLf, Sub(b, i, fr) fr.calculated_file_size = 6),
@@ -1004,7 +1004,7 @@ Partial Public Class Form1
 
     'True when the bytes fr covers decode as an image.
     Private Function ValidateImg(ByVal fr As clsFileRecovery) As Boolean
-        Dim data(CInt(fr.calculated_file_size) - 1) As Byte
+        Dim data(fr.calculated_file_size - 1) As Byte
         mem2disk.readVirtualDisk_valid(fr.pos_offset, data, data.Length, BytesPerSector)
         Try
             System.Drawing.Image.FromStream(New MemoryStream(data)).Dispose()
@@ -1029,7 +1029,7 @@ Partial Public Class Form1
             If directory >= fat.Length Then Exit For
             mem2disk.readVirtualDisk_valid(fr.pos_offset + (directory + 1) * sector.Length, sector, sector.Length, BytesPerSector)
             For entry As Integer = 0 To sector.Length - 128 Step 128
-                Select Case System.Text.Encoding.Unicode.GetString(sector, entry, CInt(Math.Max(0, Math.Min(64, clsCommon.le(sector, 64, 65, entry)) - 2)))
+                Select Case System.Text.Encoding.Unicode.GetString(sector, entry, Math.Max(0, Math.Min(64, clsCommon.le(sector, 64, 65, entry)) - 2))
                     Case "WordDocument" : fr.extension = "doc" : Exit Sub
                     Case "Workbook", "Book" : fr.extension = "xls" : Exit Sub
                     Case "PowerPoint Document" : fr.extension = "ppt" : Exit Sub
@@ -1055,7 +1055,7 @@ Partial Public Class Form1
             Next
             difat = clsCommon.le(sector, 0, 3, size - 4)
         End While
-        For Each fatSector As Int64 In fatSectors.Take(CInt(Math.Min(nFat, fatSectors.Count)))
+        For Each fatSector As Int64 In fatSectors.Take(Math.Min(nFat, fatSectors.Count))
             mem2disk.readVirtualDisk_valid(fr.pos_offset + (fatSector + 1) * size, sector, size, BytesPerSector)
             For i As Integer = 0 To size - 4 Step 4
                 fat.Add(clsCommon.le(sector, 0, 3, i))

@@ -12,7 +12,7 @@ Public Class clsFATNTFS
         Dim disk As New virtualDisk_SingleThread(rDrive, New Object)
         Dim boot(511) As Byte
         disk.readVirtualDisk_valid(0, boot, 512, 512)
-        Dim bytesPerSector As Integer = CInt(clsCommon.le(boot, 11, 12, 0))
+        Dim bytesPerSector As Integer = clsCommon.le(boot, 11, 12, 0)
         sectorsPerCluster = boot(13)
         fatBits = -1
         If bytesPerSector = 0 OrElse sectorsPerCluster = 0 Then Exit Sub
@@ -21,27 +21,27 @@ Public Class clsFATNTFS
             Dim clusterSize As Int64 = bytesPerSector * sectorsPerCluster
             nClusters = clsCommon.le(boot, 40, 47, 0) \ sectorsPerCluster
             'a record size byte below 128 counts clusters, above it is -log2 of the size in bytes
-            Dim recordSize As Integer = If(boot(64) < 128, CInt(boot(64) * clusterSize), 1 << (256 - boot(64)))
+            Dim recordSize As Integer = If(boot(64) < 128, boot(64) * clusterSize, 1 << (256 - boot(64)))
             Dim record(recordSize - 1) As Byte
             disk.readVirtualDisk_valid(clsCommon.le(boot, 48, 55, 0) * clusterSize + 6 * recordSize, record, recordSize, bytesPerSector)
             'fixups: the last two bytes of each sector of the record are kept in the update sequence array
-            Dim usa As Integer = CInt(clsCommon.le(record, 4, 5, 0))
-            For i As Integer = 1 To CInt(clsCommon.le(record, 6, 7, 0)) - 1
+            Dim usa As Integer = clsCommon.le(record, 4, 5, 0)
+            For i As Integer = 1 To clsCommon.le(record, 6, 7, 0) - 1
                 If i * bytesPerSector <= recordSize Then Array.Copy(record, usa + 2 * i, record, i * bytesPerSector - 2, 2)
             Next
             'the non-resident $DATA attribute of $Bitmap (MFT record 6), and its runs
-            Dim attr As Integer = CInt(clsCommon.le(record, 20, 21, 0))
+            Dim attr As Integer = clsCommon.le(record, 20, 21, 0)
             While attr + 8 < recordSize AndAlso clsCommon.le(record, 0, 3, attr) <> &HFFFFFFFFL
                 If clsCommon.le(record, 0, 3, attr) = &H80 AndAlso record(attr + 8) = 1 Then
                     Dim bitmap As New List(Of Byte)
-                    Dim run As Integer = attr + CInt(clsCommon.le(record, 32, 33, attr)), lcn As Int64 = 0
+                    Dim run As Integer = attr + clsCommon.le(record, 32, 33, attr), lcn As Int64 = 0
                     While record(run) <> 0
                         Dim lengthBytes As Integer = record(run) And 15, offsetBytes As Integer = record(run) >> 4
                         Dim clusters As Int64 = clsCommon.le(record, 1, lengthBytes, run)
                         Dim delta As Int64 = clsCommon.le(record, lengthBytes + 1, lengthBytes + offsetBytes, run)
                         If offsetBytes > 0 AndAlso record(run + lengthBytes + offsetBytes) >= 128 Then delta -= 1L << (8 * offsetBytes)
                         lcn += delta
-                        Dim part(CInt(clusters * clusterSize) - 1) As Byte
+                        Dim part(clusters * clusterSize - 1) As Byte
                         disk.readVirtualDisk_valid(lcn * clusterSize, part, part.Length, bytesPerSector)
                         bitmap.AddRange(part)
                         run += 1 + lengthBytes + offsetBytes
@@ -49,7 +49,7 @@ Public Class clsFATNTFS
                     allocation = bitmap.ToArray()
                     Exit While
                 End If
-                attr += CInt(clsCommon.le(record, 4, 7, attr))
+                attr += clsCommon.le(record, 4, 7, attr)
             End While
         Else
             Dim fatSize As Int64 = clsCommon.le(boot, 22, 23, 0)
@@ -60,7 +60,7 @@ Public Class clsFATNTFS
             firstDataSector = reserved + boot(16) * fatSize + (clsCommon.le(boot, 17, 18, 0) * 32 + bytesPerSector - 1) \ bytesPerSector
             nClusters = (totalSectors - firstDataSector) \ sectorsPerCluster
             fatBits = If(nClusters < 4085, 12, If(nClusters < 65525, 16, 32))
-            ReDim allocation(CInt(fatSize * bytesPerSector) - 1)
+            ReDim allocation(fatSize * bytesPerSector - 1)
             disk.readVirtualDisk_valid(reserved * bytesPerSector, allocation, allocation.Length, bytesPerSector)
         End If
     End Sub

@@ -37,7 +37,7 @@ Public Class clsFileRecovery
     End Sub
 
     Public Shared Function cpFR(ByVal fr As clsFileRecovery) As clsFileRecovery
-        cpFR = CType(fr.MemberwiseClone(), clsFileRecovery)
-        cpFR.bridge_array = CType(fr.bridge_array.Clone(), Byte())
+        cpFR = fr.MemberwiseClone()
+        cpFR.bridge_array = fr.bridge_array.Clone()
     End Function
 End Class

@@ -39,7 +39,7 @@ Public Class virtualDisk_SingleThread
             If pos < 0 OrElse hDrive.IsInvalid OrElse Not SetFilePointerEx(hDrive, first, Nothing, FILE_BEGIN) OrElse
                Not ReadFile(hDrive, sectors, sectors.Length, nRead, IntPtr.Zero) Then Return 0
         End SyncLock
-        nRead = CInt(Math.Max(0, Math.Min(count, nRead - (pos - first))))
+        nRead = Math.Max(0, Math.Min(count, nRead - (pos - first)))
         Array.Copy(sectors, pos - first, buf, 0, nRead)
         Return nRead
     End Function

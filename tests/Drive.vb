@@ -60,7 +60,7 @@ Module Drive
             If pauseAfter >= 0 AndAlso started.ElapsedMilliseconds > pauseAfter AndAlso form.bwThread.IsBusy AndAlso Not form.bwThread.CancellationPending Then form.btnNext.PerformClick()
             For Each box As Form In Application.OpenForms.Cast(Of Form)().Where(Function(f) f IsNot form).ToList()
                 Dim text = box.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
-                If messages IsNot Nothing Then messages.Add(CStr(text?.GetValue(box)))
+                If messages IsNot Nothing Then messages.Add(text?.GetValue(box))
                 box.Invoke(New Action(AddressOf box.Close))
             Next
             Threading.Thread.Sleep(1)
@@ -71,7 +71,7 @@ Module Drive
     Function bytes(ByVal ParamArray parts() As Object) As Byte()
         Dim all As New List(Of Byte)
         For Each part In parts
-            If TypeOf part Is String Then all.AddRange(Text.Encoding.ASCII.GetBytes(CStr(part))) Else all.AddRange(CType(part, Byte()))
+            If TypeOf part Is String Then all.AddRange(Text.Encoding.ASCII.GetBytes(CStr(part))) Else all.AddRange(part)
         Next
         Return all.ToArray()
     End Function
@@ -84,6 +84,6 @@ Module Drive
     'The bytes of a found file, read from the image at its position (its name is f<position>.<extension>).
     Function carved(ByVal image As String, ByVal item As ListViewItem) As Byte()
         Dim pos As Long = CLng(item.Text.Substring(1, item.Text.IndexOf("."c) - 1))
-        Return File.ReadAllBytes(image).Skip(CInt(pos)).Take(CInt(item.SubItems(2).Text)).ToArray()
+        Return File.ReadAllBytes(image).Skip(pos).Take(CInt(item.SubItems(2).Text)).ToArray()
     End Function
 End Module

@@ -29,7 +29,7 @@ Public Class RuleTests
         broken(5) = 3
         Assert.Equal(-1, walk(broken, New clsFileRecovery()).Last())
         'FF followed by a byte that no marker has, inside the scan data
-        broken = CType(jpeg.Clone(), Byte())
+        broken = jpeg.Clone()
         broken(jpeg.Length - 100) = &HFF
         broken(jpeg.Length - 99) = 5
         Assert.Equal(3, walk(broken, New clsFileRecovery()).Last())
@@ -65,7 +65,7 @@ Public Class RuleTests
         Dim remaining = length - image.Length - 3
         While remaining > 0
             Dim n = If(remaining > 256, 200, remaining - 1)
-            comment.Add(CByte(n))
+            comment.Add(n)
             comment.AddRange(Enumerable.Repeat(CByte(&H78), n))
             remaining -= n + 1
         End While
